@@ -1,0 +1,2 @@
+Public Class SentRangoComprobanteDetalle
+End Class
