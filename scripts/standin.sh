@@ -1,6 +1,6 @@
 #!/usr/bin/env bash
 # Arranca y detiene un PostgreSQL desechable y el sustituto de SQL Server (stubs/SqlServerStandin)
-# con bd/esquema.sql y bd/datos.sql cargados; "test" compila, arranca, corre las pruebas y detiene.
+# con sql/esquema.sql y sql/datos.sql cargados; "test" compila, arranca, corre las pruebas y detiene.
 # uso: scripts/standin.sh start | stop | test
 set -e
 raiz=$(cd "$(dirname "$0")/.." && pwd)
@@ -19,7 +19,7 @@ start)
   como_postgres "$pgbin/initdb" -D "$dir/datos" -A trust -U postgres >/dev/null
   como_postgres "$pgbin/pg_ctl" -D "$dir/datos" -o "-p $pgport -k $dir -c listen_addresses=127.0.0.1" -l "$dir/postgres.log" -w start >/dev/null
   dotnet build "$raiz/stubs/SqlServerStandin" -v q -nologo >/dev/null
-  dotnet "$raiz/stubs/SqlServerStandin/bin/Debug/net10.0/SqlServerStandin.dll" "$raiz/bd/esquema.sql" "$raiz/bd/datos.sql" >"$dir/standin.log" 2>&1 &
+  dotnet "$raiz/stubs/SqlServerStandin/bin/Debug/net10.0/SqlServerStandin.dll" "$raiz/sql/esquema.sql" "$raiz/sql/datos.sql" >"$dir/standin.log" 2>&1 &
   echo $! >"$dir/standin.pid"
   until grep -q "Sustituto de SQL Server en" "$dir/standin.log"; do
     kill -0 "$(cat "$dir/standin.pid")" 2>/dev/null || { cat "$dir/standin.log"; exit 1; }
