@@ -1405,8 +1405,8 @@ Public Class Ventas
             If dr.HasRows Then
                 dr.Read()
                 codigo = dr.Item("CODIGO")
-                dr.Close()
             End If
+            dr.Close()
             'ejecutamos todos los metodos     
             myTrans.Commit()
             Return -1
@@ -1445,8 +1445,8 @@ Public Class Ventas
             If dr.HasRows Then
                 dr.Read()
                 codigo = dr.Item("CODIGO")
-                dr.Close()
             End If
+            dr.Close()
             'ejecutamos todos los metodos     
             myTrans.Commit()
             Return -1
