@@ -41,7 +41,8 @@ Public Class TareasDeProducto
 
     <Fact>
     Public Sub J13_ordenes_de_trabajo()
-        Assert.Equal("GONZALEZ MARIA PEDRO VERA", ventas.CargarOT(1, 1).Rows(0)("CLIENTE") & " " & ventas.CargarOT(1, 1).Rows(0)("DESTECNICO"))
+        Dim orden = ventas.CargarOT(1, 1).Rows(0)
+        Assert.Equal("GONZALEZ MARIA PEDRO VERA", orden("CLIENTE") & " " & orden("DESTECNICO"))
         Assert.Equal(150000D, CDec(Leer(ventas.ObtenerManoObra(1)).Rows(0)("IMPORTE")))
         Assert.Equal(2, Leer(ventas.ObtenerPedidosMateriales(1)).Rows.Count)
     End Sub
@@ -56,7 +57,8 @@ Public Class TareasDeProducto
 
     <Fact>
     Public Sub J15_pedidos_de_clientes()
-        Assert.Equal("GONZALEZ, MARIA LISTA GENERAL", ventas.RecorrerDescripcionPedido(1).Rows(0)("NOMBRECLIENTE") & " " & ventas.RecorrerDescripcionPedido(1).Rows(0)("DESLISTA"))
+        Dim pedido = ventas.RecorrerDescripcionPedido(1).Rows(0)
+        Assert.Equal("GONZALEZ, MARIA LISTA GENERAL", pedido("NOMBRECLIENTE") & " " & pedido("DESLISTA"))
         Assert.Equal(2, ventas.RecorrerDetallePedido(1).Rows.Count)
         'pendiente solo el producto 1 (el 3 está cubierto), con su existencia en la sucursal 1
         Dim pendientes = ventas.DsDetallePedidoNoCubierto("2", 1, "1")
