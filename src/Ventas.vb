@@ -840,7 +840,7 @@ Public Class Ventas
             cmd1.CommandText = sql
             cmd1.Parameters.AddWithValue("@DESDE", If(NumTpyDesde, ""))
             cmd1.Parameters.AddWithValue("@HASTA", If(NumTpyHasta, ""))
-            dr = cmd1.ExecuteReader
+            dr = cmd1.ExecuteReader(CommandBehavior.CloseConnection)
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
@@ -1275,7 +1275,7 @@ Public Class Ventas
             "FROM OTPEDIDODETALLE PD, OTPEDIDOCABECERA PC WHERE PD.CODOTPEDIDO = PC.CODOTPEDIDO AND PC.CODOT = " & CodOt & "  "
             cmd1.Connection = sqlc1
             cmd1.CommandText = sql
-            dr = cmd1.ExecuteReader()
+            dr = cmd1.ExecuteReader(CommandBehavior.CloseConnection)
         Catch ex As Exception
             Throw New Exception(ex.ToString)
         End Try
@@ -1291,7 +1291,7 @@ Public Class Ventas
             sql = "SELECT V.CODVENTA AS CODVENTA, V.NUMVENTA AS NUMVENTA, ISNULL(V.CODVENDEDOR,0) AS CODVENDEDOR, ISNULL(VEN.NUMVENDEDOR, '') AS NUMVENDEDOR, V.CODSUCURSAL AS CODSUCURSAL, V.CODCOMPROBANTE AS CODCOMPROBANTE, ISNULL(V.ESTADOIMPRESION, 0) AS ESTADOIMPRESION, V.CODMONEDA AS CODMONEDA FROM VENTAS V INNER JOIN VENDEDOR VEN ON V.CODVENDEDOR = VEN.CODVENDEDOR WHERE V.CODEMPRESA = " & Empcodigo & " " & condicion & " ORDER BY V.NUMVENTA "
             cmd1.Connection = sqlc1
             cmd1.CommandText = sql
-            dr = cmd1.ExecuteReader()
+            dr = cmd1.ExecuteReader(CommandBehavior.CloseConnection)
         Catch ex As Exception
             Throw New Exception(ex.ToString)
         End Try
@@ -1314,7 +1314,7 @@ Public Class Ventas
             End If
             cmd1.Connection = sqlc1
             cmd1.CommandText = sql
-            dr = cmd1.ExecuteReader()
+            dr = cmd1.ExecuteReader(CommandBehavior.CloseConnection)
         Catch ex As Exception
             Throw New Exception(ex.ToString)
         End Try
