@@ -93,7 +93,7 @@ Public Class Ventas
             MsgBox(ex.ToString)
         Finally
             cmd.Parameters.Clear()
-            dr.Close()
+            If Not dr Is Nothing Then dr.Close()
             ser.Cerrar(sqlc)
         End Try
         Return Nothing
@@ -350,6 +350,7 @@ Public Class Ventas
             da = New SqlClient.SqlDataAdapter(cmd)
             da.Fill(dtDescripcion)
         Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -391,6 +392,7 @@ Public Class Ventas
             da = New SqlClient.SqlDataAdapter(cmd)
             da.Fill(dtDescripcion)
         Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -439,6 +441,7 @@ Public Class Ventas
             da = New SqlClient.SqlDataAdapter(cmd)
             da.Fill(dtDescripcion)
         Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -624,7 +627,8 @@ Public Class Ventas
             cmd.Connection = sqlc
             cmd.CommandText = sql
             dr = cmd.ExecuteReader
-        Catch
+        Catch ex As Exception
+            Throw New Exception(ex.ToString)
         Finally
         End Try
         Return dr
@@ -639,7 +643,8 @@ Public Class Ventas
             cmd.Parameters.AddWithValue("@VENCIMIENTO", If(vencimiento, ""))
             cmd.Parameters.AddWithValue("@LOTE", If(lote, ""))
             dr = cmd.ExecuteReader
-        Catch
+        Catch ex As Exception
+            Throw New Exception(ex.ToString)
         Finally
             cmd.Parameters.Clear()
         End Try
@@ -655,7 +660,8 @@ Public Class Ventas
             cmd.CommandText = sql
             da = New SqlClient.SqlDataAdapter(cmd)
             da.Fill(dt)
-        Catch
+        Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -693,7 +699,8 @@ Public Class Ventas
             cmd.Connection = sqlc
             da = New SqlClient.SqlDataAdapter(cmd)
             da.Fill(dt)
-        Catch
+        Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(sqlc)
         End Try
