@@ -1501,7 +1501,7 @@ Public Class Ventas
     End Function
     Public Function RecorrerDescripcionPedido(ByVal codPedido As Long) As DataTable
         ser.Abrir(sqlc)
-        dtDescripcion.Rows.Clear()
+        Dim dtDescripcion As New DataTable("DESCRIPCION")
         sql = ""
         sql = "SELECT P.CODPEDIDO, P.CODCLIENTE, P.CODMONEDA, P.CODCOMPROBANTE, P.CODSUCURSAL, CONVERT(VARCHAR(10), P.FECHAPEDIDO, 103) AS FECHAPEDIDO," & _
             " P.TOTALEXENTA, P.TOTALGRAVADA, P.TOTALIVA, P.TOTALDESCUENTO, P.COTIZACION1, P.COTIZACION2, P.NUMPEDIDO, P.FECGRA, " & _

@@ -57,7 +57,11 @@ Public Class TareasDeProducto
 
     <Fact>
     Public Sub J15_pedidos_de_clientes()
+        'la cabecera de una venta abierta antes en el mismo objeto queda como estaba
+        Dim venta = ventas.DsRecorrerDescripcion(2)
         Dim pedido = ventas.RecorrerDescripcionPedido(1).Rows(0)
+        Assert.Equal("001-001-0000002", venta.Rows(0)("NUMVENTA"))
+        Assert.False(pedido.Table.Columns.Contains("NUMVENTA"))
         Assert.Equal("GONZALEZ, MARIA LISTA GENERAL", pedido("NOMBRECLIENTE") & " " & pedido("DESLISTA"))
         Assert.Equal(2, ventas.RecorrerDetallePedido(1).Rows.Count)
         'pendiente solo el producto 1 (el 3 está cubierto), con su existencia en la sucursal 1
