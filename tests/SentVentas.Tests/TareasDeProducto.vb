@@ -1,9 +1,9 @@
-' J10-J16 sobre los datos de muestra (sql/datos.sql), que estas pruebas solo leen.
+' Sobre los datos de muestra (sql/datos.sql), que estas pruebas solo leen.
 Public Class TareasDeProducto
     Private ReadOnly ventas As New SentVentas.Ventas
 
     <Fact>
-    Public Sub J10_datos_existencias_y_lotes_de_un_producto()
+    Public Sub Datos_existencias_y_lotes_de_un_producto()
         'el producto 3 cuesta 8 dólares: cotización 7300 desde el 10/12/2026, 7000 desde el 01/12/2026
         Assert.Equal(58400D, CDec(ventas.Productos_Datos(3, 1, 1, 1, 1, "15/12/2026").Rows(0)("ULTIMOCOSTO")))
         Assert.Equal(56000D, CDec(ventas.Productos_Datos(3, 1, 1, 1, 1, "05/12/2026").Rows(0)("ULTIMOCOSTO")))
@@ -18,7 +18,7 @@ Public Class TareasDeProducto
     End Sub
 
     <Fact>
-    Public Sub J11_precios()
+    Public Sub Precios()
         'la sucursal 1 tiene dos precios del producto 1; la sucursal 0 trae también el de la sucursal 2
         Dim una = ventas.Producto_Precio(1, 1, 1)
         Assert.Equal(2, una.Select("CODSUCURSAL = 1").Length)
@@ -29,7 +29,7 @@ Public Class TareasDeProducto
     End Sub
 
     <Fact>
-    Public Sub J12_tarjetas_chips_y_equipos_de_una_venta()
+    Public Sub Tarjetas_chips_y_equipos_de_una_venta()
         'de las tarjetas 1000-1004 de la sucursal 1 quedan libres 1003 y 1004
         Assert.Equal(2L, CLng(Leer(ventas.CargarTarjetas(2, "1000", "1004", 1)).Rows(0)("CANTIDAD")))
         Assert.Equal(3, ventas.CargarRangos(3, 2, "1000", "1004").Rows.Count)
@@ -40,7 +40,7 @@ Public Class TareasDeProducto
     End Sub
 
     <Fact>
-    Public Sub J13_ordenes_de_trabajo()
+    Public Sub Ordenes_de_trabajo()
         Dim orden = ventas.CargarOT(1, 1).Rows(0)
         Assert.Equal("GONZALEZ MARIA PEDRO VERA", orden("CLIENTE") & " " & orden("DESTECNICO"))
         Assert.Equal(150000D, CDec(Leer(ventas.ObtenerManoObra(1)).Rows(0)("IMPORTE")))
@@ -48,7 +48,7 @@ Public Class TareasDeProducto
     End Sub
 
     <Fact>
-    Public Sub J14_transferencias_ASR()
+    Public Sub Transferencias_ASR()
         Assert.Equal(2, ventas.CargarASR(1, 1).Rows.Count)
         Assert.Equal("8959501000000000022", Leer(ventas.ObtenerSubDetalles(1, 0, 4)).Rows(0)("RANGO1"))
         Assert.Equal("8959501000000000022", Leer(ventas.ObtenerSubDetalles(1, 1, 4)).Rows(0)("NUMSIMCARD"))
@@ -56,7 +56,7 @@ Public Class TareasDeProducto
     End Sub
 
     <Fact>
-    Public Sub J15_pedidos_de_clientes()
+    Public Sub Pedidos_de_clientes()
         'la cabecera de una venta abierta antes en el mismo objeto queda como estaba
         Dim venta = ventas.DsRecorrerDescripcion(2)
         Dim pedido = ventas.RecorrerDescripcionPedido(1).Rows(0)
@@ -71,7 +71,7 @@ Public Class TareasDeProducto
     End Sub
 
     <Fact>
-    Public Sub J16_libro_de_ventas()
+    Public Sub Libro_de_ventas()
         Dim libro = ventas.dtLibroVenta("01/12/2026", "31/12/2026")
         Assert.Equal("80012345 6 2", libro.Rows(0)("RUC") & " " & libro.Rows(0)("DIGITOVERIFICADOR") & " " & libro.Rows(0)("CANTIDADREGISTROS"))
         Dim venta = libro.Select("NUMVENTA = '001-001-0000001'")(0)

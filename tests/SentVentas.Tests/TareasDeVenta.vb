@@ -1,9 +1,9 @@
-' J1-J9 sobre los datos de muestra (sql/datos.sql): ventas 1-3 solo se leen; 4 se anula; 5 se anula sin cuotas y se modifica.
+' Sobre los datos de muestra (sql/datos.sql): ventas 1-3 solo se leen; 4 se anula; 5 se anula sin cuotas y se modifica.
 Public Class TareasDeVenta
     Private ReadOnly ventas As New SentVentas.Ventas
 
     <Fact>
-    Public Sub J1_recorrer_y_abrir_una_venta()
+    Public Sub Recorrer_y_abrir_una_venta()
         Assert.Equal(5, ventas.DsRecorrerCodigo(1).Rows.Count)
         Dim filtrada = ventas.DsRecorrerCodigo(1, " AND V.CODVENTA = 2")
         Assert.Equal("FAC", filtrada.Rows(0)("NUMTIPOCOMPRO"))
@@ -17,7 +17,7 @@ Public Class TareasDeVenta
     End Sub
 
     <Fact>
-    Public Sub J2_lineas_de_una_venta()
+    Public Sub Lineas_de_una_venta()
         Dim lineas = Leer(ventas.drDetalle(1))
         Assert.Equal("CELULAR MODELO X1|AURICULAR IMPORTADO", lineas.Rows(0)("DESPRODUCTO") & "|" & lineas.Rows(1)("DESPRODUCTO"))
         Dim agrupadas = Leer(ventas.drDetalleAgrupado(3))
@@ -27,7 +27,7 @@ Public Class TareasDeVenta
     End Sub
 
     <Fact>
-    Public Sub J3_cuotas_de_una_venta()
+    Public Sub Cuotas_de_una_venta()
         Dim cuotas = ventas.dtFacturaCobrar(1)
         Assert.Equal(2, cuotas.Rows.Count)
         Assert.Equal(#2/15/2027#, CDate(cuotas.Select("CUOTA = 2")(0)("VENCIMIENTO")))
@@ -35,14 +35,14 @@ Public Class TareasDeVenta
     End Sub
 
     <Fact>
-    Public Sub J4_asientos_de_una_venta()
+    Public Sub Asientos_de_una_venta()
         Dim asientos = ventas.DsRecorrerDetalleTipoIngreso(1)
         Assert.Equal("DEBE", asientos.Select("CODPLANCUENTA = 4")(0)("DESMOVIMIENTO"))
         Assert.Equal("HABER", asientos.Select("CODPLANCUENTA = 2")(0)("DESMOVIMIENTO"))
     End Sub
 
     <Fact>
-    Public Sub J5_formas_de_cobro_de_un_recibo()
+    Public Sub Formas_de_cobro_de_un_recibo()
         Assert.Equal(1160000D, CDec(Leer(ventas.DsRecorrerFormasCobro(1)).Compute("SUM(IMPORTEFORMACOBRO)", "")))
         Dim cheque = Leer(ventas.DsRecorrerCheque(1)).Rows(0)
         Assert.Equal("00012345 20/12/2026", cheque("NUMCHEQUE") & " " & cheque("VENCIMIENTO"))
@@ -51,7 +51,7 @@ Public Class TareasDeVenta
     End Sub
 
     <Fact>
-    Public Sub J6_anular_una_venta()
+    Public Sub Anular_una_venta()
         Assert.True(ventas.anular(4, 2, ventas.dtDetalle(4), ventas.dtFacturaCobrar(4), 1, 1, "001-002-0000004", 1, "1", "1", "18/12/2026", "GONZALEZ, MARIA", "2.233.000", 1, 2))
         For Each tabla In {"CAJACHEQUESRECIBIDOS", "CAJANOTACREDITO", "CAJATARJETAS", "CAJAFORMACOBRO", "CAJAFACTURASCOBRADAS", "CAJAINGRESOS"}
             Assert.Equal(0L, CLng(Valor("SELECT COUNT(*) FROM " & tabla & " WHERE CODINGRESO = 2")))
@@ -89,7 +89,7 @@ Public Class TareasDeVenta
     End Sub
 
     <Fact>
-    Public Sub J7_modificar_envio_cabecera_fecha_y_vendedor()
+    Public Sub Modificar_envio_cabecera_fecha_y_vendedor()
         Assert.Equal(-1L, CLng(ventas.MODIFICAR_GIROS(5, 1, 1, 2, Nothing, Nothing, Nothing, Nothing, Nothing, "0", 1, "001-002-0000005", #12/18/2026#, "1", "1", 1, "0", 1, "CALLE PALMA 10")))
         Assert.Equal("CALLE PALMA 10", Valor("SELECT DIRENVIO FROM VENTAS WHERE CODVENTA = 5"))
         Assert.Equal(-1L, CLng(ventas.MODIFICAR_GIROS(5, 1, 1, 2, Nothing, Nothing, Nothing, Nothing, Nothing, "0", 1, "001-002-0000005", #12/18/2026#, "1", "1", 1, "0", 1, Nothing)))
@@ -104,7 +104,7 @@ Public Class TareasDeVenta
     End Sub
 
     <Fact>
-    Public Sub J8_control_de_reimpresion()
+    Public Sub Control_de_reimpresion()
         Assert.True(ventas.AutorizarReimpresion(5, 2, 1, 1, 1))
         Assert.Equal(0D, CDec(Valor("SELECT ESTADOIMPRESION FROM VENTAS WHERE CODVENTA = 5")))
         Assert.True(ventas.Deshabilitar_Reimpresion(5, 2, 1, 1, 1))
@@ -116,7 +116,7 @@ Public Class TareasDeVenta
     End Sub
 
     <Fact>
-    Public Sub J9_cierre_de_caja_de_un_dia()
+    Public Sub Cierre_de_caja_de_un_dia()
         Assert.True(ventas.ExisteCierre(1, 1, "14/12/2026", 1))
         Assert.False(ventas.ExisteCierre(1, 1, "15/12/2026", 1))
     End Sub
