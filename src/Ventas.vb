@@ -19,7 +19,7 @@ Public Class Ventas
     Dim dtFormaCobro, dtCheque, dtTarjeta, dtNotaCredito As DataTable
     Dim row As DataRow
     Dim dtrDetalle As New DataTable
-    Dim dtrDetalle2 As New DataTable
+    Dim dtrDetalleVencimientos As New DataTable
     Dim dtDetalleIngreso As New DataTable
 
     Public Sub New()
@@ -1560,7 +1560,7 @@ Public Class Ventas
 
     Public Function RecorrerDetalleVencimientos(ByVal codproducto As Long, ByVal codsucursal As Long) As DataTable
         ser.Abrir(sqlc)
-        dtrDetalle2.Rows.Clear()
+        dtrDetalleVencimientos.Rows.Clear()
         sql = ""
         sql = "SELECT ISNULL(PS.CANTIDAD,0) AS CANTIDAD,  CONVERT(varchar, FECHAVCTO, 103) as fechavcto, isnull(lote, '') as lote, FECHAVCTO AS FECHAORDEN  " & vbNewLine & _
             "FROM PRODUCTOSUCURSALVENCIMIENTO PS WHERE PS.CODPRODUCTO = " & codproducto & " " & vbNewLine & _
@@ -1569,12 +1569,12 @@ Public Class Ventas
             cmd.Connection = sqlc
             cmd.CommandText = sql
             da = New SqlClient.SqlDataAdapter(cmd)
-            da.Fill(dtrDetalle2)
+            da.Fill(dtrDetalleVencimientos)
         Catch ex As Exception
         Finally
             ser.Cerrar(sqlc)
         End Try
-        Return dtrDetalle2
+        Return dtrDetalleVencimientos
     End Function
 
     Public Function DsDetallePedidoNoCubierto(ByVal codigoCliente As String, ByVal codigoSucursal As Long, ByVal CodEmpresa As String) As DataTable
